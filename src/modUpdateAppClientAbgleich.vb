@@ -54,6 +54,8 @@ Module modUpdateAppClientAbgleich
             MakeLocalMD5()
         End If
 
+        GetUpdateAppClientDaten = True
+
     End Function
 
     Private Function WriteAppLizenzenArtikel() As String

@@ -44,6 +44,8 @@ Module modUpdateGetClientDaten
             End If
         End If
 
+        GetUpdateClientDaten = True
+
     End Function
     Private Function WriteProduktgruppe() As String
 
@@ -395,10 +397,10 @@ Module modUpdateGetClientDaten
                 lng = lng + 1
                 strMD5 = ""
                 strFile = ""
-                ' For versions, the file name comes from DateiLink. The article tables use
+                ' For versions, the file name comes from DateiDatei. The article tables use
                 ' ArtikelDatei instead.
-                If Not IsDBNull(dr("DateiLink")) Then
-                    strFile = CStr(dr("DateiLink"))
+                If Not IsDBNull(dr("DateiDatei")) Then
+                    strFile = CStr(dr("DateiDatei"))
                 End If
                 dr.BeginEdit()
 
