@@ -18,7 +18,7 @@ Imports SoapCore
 <ServiceContract([Namespace]:="http://tempuri.org/")>
 Public Interface IRENBEDORService
     <OperationContract(Action:="http://tempuri.org/UpdateStart")>
-    Function UpdateStart(strName As String, strOrt As String, strMachineID As String, strLizenzkey As String, strRegistrierkey As String, strFreischaltkey As String, dsClientInfo As DataSet) As UpdateWebServStart
+    Function UpdateStart(strName As String, strOrt As String, strMachineID As String, strLizenzkey As String, strRegistrierkey As String, strFreischaltkey As String, dsClientInfo As ClientDataSet) As UpdateWebServStart
     <OperationContract(Action:="http://tempuri.org/CheckSoftware")>
     Function CheckSoftware(intSoftware As Integer) As Double
     <OperationContract(Action:="http://tempuri.org/UpdateEnde")>
@@ -37,6 +37,31 @@ Public Interface IRENBEDORService
     Function UpdateWBDaten(strIDWoerterbuchProduktion As String, datStichdatum As DateTime, datLetztesStichdatum As DateTime, strName As String, strOrt As String, strMachineID As String, strLizenzkey As String, strRegistrierkey As String, strFreischaltkey As String, bolProduktionen As Boolean) As UpdateWebDetail
 End Interface
 
+''' <summary>
+''' A DataSet parameter as the client sends it: its schema, then its diffgram. (SoapCore hands a
+''' DataSet parameter in as Nothing.)
+''' </summary>
+Public Class ClientDataSet
+    Implements Xml.Serialization.IXmlSerializable
+
+    Public ReadOnly dsDaten As New DataSet
+
+    Public Function GetSchema() As Xml.Schema.XmlSchema Implements Xml.Serialization.IXmlSerializable.GetSchema
+        Return Nothing
+    End Function
+
+    Public Sub ReadXml(reader As Xml.XmlReader) Implements Xml.Serialization.IXmlSerializable.ReadXml
+        reader.ReadStartElement()
+        dsDaten.ReadXmlSchema(reader)
+        dsDaten.ReadXml(reader, XmlReadMode.DiffGram)
+        reader.ReadEndElement()
+    End Sub
+
+    Public Sub WriteXml(writer As Xml.XmlWriter) Implements Xml.Serialization.IXmlSerializable.WriteXml
+        dsDaten.WriteXml(writer, XmlWriteMode.DiffGram)
+    End Sub
+End Class
+
 Public Class RENBEDORService
     Implements IRENBEDORService
 
@@ -49,9 +74,9 @@ Public Class RENBEDORService
         dblSoftwareversion = dblVersion
     End Sub
 
-    Public Function UpdateStart(strName As String, strOrt As String, strMachineID As String, strLizenzkey As String, strRegistrierkey As String, strFreischaltkey As String, dsClientInfo As DataSet) As UpdateWebServStart Implements IRENBEDORService.UpdateStart
+    Public Function UpdateStart(strName As String, strOrt As String, strMachineID As String, strLizenzkey As String, strRegistrierkey As String, strFreischaltkey As String, dsClientInfo As ClientDataSet) As UpdateWebServStart Implements IRENBEDORService.UpdateStart
         Dim structStart As New UpdateWebServStart With {.strIntern = Guid.NewGuid().ToString()}
-        Console.WriteLine("UpdateStart {0} {1} {2}: {3} Angaben", structStart.strIntern, strName, strMachineID, dsClientInfo.Tables("ClientInfo").Rows.Count)
+        Console.WriteLine("UpdateStart {0} {1} {2}: {3} Angaben", structStart.strIntern, strName, strMachineID, dsClientInfo.dsDaten.Tables("ClientInfo").Rows.Count)
         Return structStart
     End Function
 
