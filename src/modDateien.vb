@@ -28,10 +28,10 @@ Module modDateien
     End Function
 
     ''' <summary>
-    ''' Appends the run's text to the log file strDatei.
+    ''' Appends the run's text, and a line end, to the log file strDatei.
     ''' </summary>
     Public Sub WriteLog(ByVal strText As String, ByVal strDatei As String)
-        IO.File.AppendAllText(strDatei, strText)
+        IO.File.AppendAllText(strDatei, strText & vbNewLine)
     End Sub
 
     ''' <summary>

@@ -483,7 +483,7 @@ Module modUpdateWebStart
                                                 strClientInfoEncrypt("LEER"), _
                                                 strClientInfoEncrypt(strMeldung))
                     aktRENBEDORService.Dispose()
-                    intAktivierung.bolNeueDaten = True
+                    intAktivierung.bolNeueDaten = False
                     Return intAktivierung
                 End If
             End If
