@@ -272,9 +272,7 @@ Module modUpdateGetClientDaten
 
         strSQLProduktgruppe = "SELECT IDArtikelgruppe, IDArtikelgruppeParent, IDProduktgruppe, Bezeichnung, Langtext, CD, OrdnungDESC, Sortierung, nAktiv"
         strSQLProduktgruppe = strSQLProduktgruppe + " FROM staProduktgruppenArtikelgruppen"
-        ' The product group ID is compared with IDArtikelgruppeParent, not with IDProduktgruppe.
-        ' Only groups whose parent column holds that ID are read.
-        strSQLProduktgruppe = strSQLProduktgruppe + " WHERE IDArtikelgruppeParent = ?"
+        strSQLProduktgruppe = strSQLProduktgruppe + " WHERE IDProduktgruppe = ?"
 
         objCommand = New OleDbCommand(strSQLProduktgruppe, myConnData)
         objCommand.Parameters.AddWithValue("@IDProduktgruppe", If(strIDProduktgruppe, ""))
@@ -293,10 +291,10 @@ Module modUpdateGetClientDaten
         End Try
 
         strSQLProduktgruppe = "SELECT staProduktgruppenArtikelgruppenArtikel.IDArtikelArtikelgruppen, staProduktgruppenArtikelgruppenArtikel.IDArtikel, staProduktgruppenArtikelgruppenArtikel.IDArtikelgruppe, staProduktgruppenArtikelgruppenArtikel.Sortierung, staProduktgruppenArtikelgruppenArtikel.Bezeichnung, staProduktgruppenArtikelgruppenArtikel.BezeichnungGB, staProduktgruppenArtikelgruppenArtikel.ArtikelLink, staProduktgruppenArtikelgruppenArtikel.ArtikelDatei, staProduktgruppenArtikelgruppenArtikel.ArtikelExt, staProduktgruppenArtikelgruppenArtikel.md5FGD, staProduktgruppenArtikelgruppenArtikel.StartSeite, staProduktgruppenArtikelgruppenArtikel.NullSeite, staProduktgruppenArtikelgruppenArtikel.PDFSeiten, staProduktgruppenArtikelgruppenArtikel.Erstelldatum, staProduktgruppenArtikelgruppenArtikel.Ausgabedatum, staProduktgruppenArtikelgruppenArtikel.AenderungsdatumIntern, staProduktgruppenArtikelgruppenArtikel.Ausserkraftdatum, staProduktgruppenArtikelgruppenArtikel.Ausserkraftzahl, staProduktgruppenArtikelgruppenArtikel.Notifikationsnummer, staProduktgruppenArtikelgruppenArtikel.Verbindlich, staProduktgruppenArtikelgruppenArtikel.Verbindlichzahl, staProduktgruppenArtikelgruppenArtikel.Vergriffen, staProduktgruppenArtikelgruppenArtikel.Ersetzt, staProduktgruppenArtikelgruppenArtikel.ErsetztDurch, staProduktgruppenArtikelgruppenArtikel.vorhanden, staProduktgruppenArtikelgruppenArtikel.gechecked, staProduktgruppenArtikelgruppenArtikel.nAktiv"
-        ' The articles use the same filter on their group's parent, so they belong exactly to the
-        ' groups read above.
+        ' The articles use the same filter on their group's product group, so they belong exactly
+        ' to the groups read above.
         strSQLProduktgruppe = strSQLProduktgruppe + " FROM staProduktgruppenArtikelgruppenArtikel INNER JOIN staProduktgruppenArtikelgruppen ON staProduktgruppenArtikelgruppenArtikel.IDArtikelgruppe = staProduktgruppenArtikelgruppen.IDArtikelgruppe"
-        strSQLProduktgruppe = strSQLProduktgruppe + " WHERE staProduktgruppenArtikelgruppen.IDArtikelgruppeParent = ?"
+        strSQLProduktgruppe = strSQLProduktgruppe + " WHERE staProduktgruppenArtikelgruppen.IDProduktgruppe = ?"
 
         objCommand = New OleDbCommand(strSQLProduktgruppe, myConnData)
         objCommand.Parameters.AddWithValue("@IDProduktgruppe", If(strIDProduktgruppe, ""))

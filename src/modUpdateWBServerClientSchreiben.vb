@@ -58,6 +58,7 @@ Module modUpdateWBServerClientSchreiben
         strFreischaltkey = strLocalFreischaltkey
 
         strMachineID = strLocalMachineID
+        strAktMeldung = ""
 
         Try
             ' Any exception ends WriteStruktur at once. Productions after the failing one are
@@ -74,8 +75,6 @@ Module modUpdateWBServerClientSchreiben
         myConnData.Close()
         myConnData.Dispose()
 
-        ' strAktMeldung is not reset here, so entries from earlier calls in the same process are
-        ' prepended again.
         strLocalMeldung = strAktMeldung & strLocalMeldung
 
     End Function

@@ -119,8 +119,10 @@ Public Class AbgleichTest
             Einfuegen(strServer, "staWoerterbuchProduktion", "IDWoerterbuchProduktion", "W3", "Bezeichnung", "Drei", "CountBegriffe", 0, "CountLink", 0)
             ServerDaten(strServer, "Woerterbuch", strServer, strTabellen)
 
+            objArgumente(0) = ""
             miWB.Invoke(Nothing, objArgumente)
 
+            Assert.DoesNotContain("Wörterbuch Produktion Eins hinzugefügt", CStr(objArgumente(0)))
             Assert.Equal({"Eins neu", "Drei"}, Spalte(strDaten, "SELECT Bezeichnung FROM staWoerterbuchProduktion ORDER BY IDWoerterbuchProduktion", "FSVWB"))
             Assert.Equal({"I1", "I3"}, Spalte(strDaten, "SELECT IDWoerterbuchProduktionInhalt FROM staWoerterbuchProduktionInhalt ORDER BY 1", "FSVWB"))
             Assert.Contains("Wörterbuch Produktion Zwei gelöscht", CStr(objArgumente(0)))

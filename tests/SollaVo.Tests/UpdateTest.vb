@@ -20,7 +20,11 @@ Public Class UpdateTest
         Next
         Einfuegen(strServer, "staProduktgruppenstruktur", "IDProduktgruppenStruktur", "S1", "IDProduktgruppe", "PG1", "Titel", "Struktur 1", "Ausgabedatum", datAusgabe, "nAktiv", True)
         Einfuegen(strServer, "staProduktVersionen", "IDProduktVersion", "V1", "IDProduktgruppenStruktur", "S1", "Titel", "Version 1", "Ausgabedatum", datAusgabe, "Verbindlichzahl", 3)
-        ServerDaten(strStore, "PG1", strServer, "vgProduktgruppe", "staProduktgruppenstruktur", "staProduktVersionen")
+        ' An article group with a child group and an article in the child.
+        Einfuegen(strServer, "staProduktgruppenArtikelgruppen", "IDArtikelgruppe", "AG1", "IDProduktgruppe", "PG1")
+        Einfuegen(strServer, "staProduktgruppenArtikelgruppen", "IDArtikelgruppe", "AG2", "IDArtikelgruppeParent", "AG1", "IDProduktgruppe", "PG1")
+        Einfuegen(strServer, "staProduktgruppenArtikelgruppenArtikel", "IDArtikelArtikelgruppen", "AA1", "IDArtikelgruppe", "AG2", "Bezeichnung", "Artikel 1")
+        ServerDaten(strStore, "PG1", strServer, "vgProduktgruppe", "staProduktgruppenstruktur", "staProduktVersionen", "staProduktgruppenArtikelgruppen", "staProduktgruppenArtikelgruppenArtikel")
         Ausfuehren(strServer, "RENBEDOR3", "UPDATE staProduktgruppenstruktur SET IDProduktgruppenStruktur = 'S2', IDProduktgruppe = 'PG2'")
         ServerDaten(strStore, "PG2", strServer, "vgProduktgruppe", "staProduktgruppenstruktur")
     End Sub
@@ -58,6 +62,7 @@ Public Class UpdateTest
 
             Assert.Equal(2, Anzahl(strMeldung, "Es wurden keine Updates gefunden"))
             Assert.DoesNotContain("Es sind Updates verfügbar", strMeldung)
+            Assert.DoesNotContain("Fehler", strMeldung)
         End Using
     End Sub
 
