@@ -428,9 +428,9 @@ Module modUpdateGetClientDaten
                 If Not IsDBNull(dr("ArtikelDatei")) Then
                     strFile = CStr(dr("ArtikelDatei"))
                 End If
-                ' Only "pdf" and "fgp" articles are hashed here. Rows with any other extension
-                ' keep md5FGDCheck as DBNull, not "".
-                If dr("ArtikelExt") = "pdf" Or dr("ArtikelExt") = "fgp" Then
+                ' Only "pdf" and "fgp" articles are hashed here. Rows with no or any other
+                ' extension keep md5FGDCheck as DBNull, not "".
+                If Not IsDBNull(dr("ArtikelExt")) AndAlso (dr("ArtikelExt") = "pdf" Or dr("ArtikelExt") = "fgp") Then
                     dr.BeginEdit()
 
                     If strFile <> "" Then
@@ -459,7 +459,7 @@ Module modUpdateGetClientDaten
                 If Not IsDBNull(dr("ArtikelDatei")) Then
                     strFile = CStr(dr("ArtikelDatei"))
                 End If
-                If dr("ArtikelExt") = "pdf" Or dr("ArtikelExt") = "fgp" Then
+                If Not IsDBNull(dr("ArtikelExt")) AndAlso (dr("ArtikelExt") = "pdf" Or dr("ArtikelExt") = "fgp") Then
                     dr.BeginEdit()
 
                     If strFile <> "" Then

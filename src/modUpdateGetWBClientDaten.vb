@@ -88,6 +88,8 @@ Module modUpdateGetWBClientDaten
         ' An empty ID matches no row but still gives the table its columns. Later column additions
         ' and Select filters then work even when no article references a dictionary.
         GetWoerterbuchProduktion("", dsUpdate.Tables("staWoerterbuchProduktion"))
+        ' With the ID as key, a dictionary that several articles reference stays one row.
+        dsUpdate.Tables("staWoerterbuchProduktion").PrimaryKey = New DataColumn() {dsUpdate.Tables("staWoerterbuchProduktion").Columns("IDWoerterbuchProduktion")}
 
         For Each drArtikel As DataRow In dtArtikel.Rows
 

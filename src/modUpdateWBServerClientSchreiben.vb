@@ -32,17 +32,17 @@ Module modUpdateWBServerClientSchreiben
 
     ''' <summary>
     ''' Opens its own connection, writes the client update dataset into the local database and
-    ''' prepends its log lines to strLocalMeldung.
+    ''' prepends its log lines to strLocalMeldung. True when every production was written.
     ''' </summary>
     Public Function WriteUpdateWBServerClient(ByRef dsClientUPDaten As DataSet, ByRef strLocalMeldung As String, ByRef aktLocalRENBEDORService As RENBEDORService, ByVal strLocalMachineID As String, ByVal strLocalName As String, ByVal strLocalOrt As String, ByVal strLocalLizenzkey As String, ByVal strLocalRegistrierkey As String, ByVal strLocalFreischaltkey As String) As Boolean
 
         Try
             myConnData = New OleDbConnection(strConnectionWBWrite)
-            ' If the open fails, the function returns at once, leaving strLocalMeldung unchanged
-            ' and writing no log entry.
+            ' If the open fails, the function logs the error and returns False at once.
             myConnData.Open()
         Catch ex As Exception
             myConnData.Dispose()
+            strLocalMeldung = Now & " Fehler Datenschreiben: " & ex.Message & vbCrLf & strLocalMeldung
             Exit Function
         End Try
 
@@ -62,14 +62,14 @@ Module modUpdateWBServerClientSchreiben
 
         Try
             ' Any exception ends WriteStruktur at once. Productions after the failing one are
-            ' skipped in this run, earlier ones stay written, and only a generic message is
-            ' logged.
+            ' skipped in this run, earlier ones stay written, and the error is logged.
             WriteStruktur()
+            WriteUpdateWBServerClient = True
 
             ' Closing twice is harmless because Close on a closed OleDbConnection does nothing.
             myConnData.Close()
         Catch ex As Exception
-            subMeldung("Fehler Datenschreiben")
+            subMeldung("Fehler Datenschreiben: " & ex.Message)
         End Try
 
         myConnData.Close()
@@ -90,8 +90,8 @@ Module modUpdateWBServerClientSchreiben
 #Region "Strukturen"
 
     ''' <summary>
-    ''' Walks every row of staWoerterbuchProduktion in dsUpdate and adds, deletes or updates the
-    ''' local production according to its upNeu and upDelete flags.
+    ''' Walks every changed row of staWoerterbuchProduktion in dsUpdate and adds, deletes or
+    ''' updates the local production according to its upNeu and upDelete flags.
     ''' </summary>
     Private Function WriteStruktur() As String
 
@@ -113,7 +113,7 @@ Module modUpdateWBServerClientSchreiben
         subMeldung("Wörterbuch Produktion wird überprüft")
         ' Each row takes exactly one branch: upNeu wins over upDelete, and a row with neither flag
         ' is treated as changed.
-        For Each row In dsUpdate.Tables("staWoerterbuchProduktion").Rows
+        For Each row In rows
             ii1 = 0
             If row("upNeu") = True Then
                 Try
@@ -158,9 +158,11 @@ Module modUpdateWBServerClientSchreiben
                 adapter.Dispose()
 
                 ' A non-empty strMeldung means the download did not deliver data. The production
-                ' row is then kept without terms and links, and the log still reports it as added.
+                ' row is then kept without terms and links; the message is logged and the log
+                ' still reports it as added.
                 UDWBDaten = aktRENBEDORService.UpdateWBDaten(row("IDWoerterbuchProduktion"), Now, Now, strName, strOrt, strMachineID, strLizenzkey, strRegistrierkey, strFreischaltkey, False)
                 If UDWBDaten.strMeldung <> "" Then
+                    subMeldung("Wörterbuch Produktion " & row("Bezeichnung") & " Meldung: " & UDWBDaten.strMeldung)
                 Else
                     ' Old terms and links are deleted first so the server rows below replace them
                     ' instead of adding duplicates. Keep these deletes ahead of the inserts.
@@ -316,7 +318,7 @@ Module modUpdateWBServerClientSchreiben
                     If row("upDownload") = True Then
                         UDWBDaten = aktRENBEDORService.UpdateWBDaten(row("IDWoerterbuchProduktion"), Now, Now, strName, strOrt, strMachineID, strLizenzkey, strRegistrierkey, strFreischaltkey, False)
                         ' On a non-empty strMeldung the local terms and links are left as they
-                        ' were.
+                        ' were, and the message is logged.
                         If UDWBDaten.strMeldung = "" Then
                             comp = "DELETE FROM staWoerterbuchProduktionInhalt WHERE IDWoerterbuchProduktion = ?"
                             Objcmd = New OleDbCommand(comp, myConnData)
@@ -398,6 +400,8 @@ Module modUpdateWBServerClientSchreiben
                             adapter.Update(WriteMslData1)
                             cb.Dispose()
                             adapter.Dispose()
+                        Else
+                            subMeldung("Wörterbuch Produktion " & row("Bezeichnung") & " Meldung: " & UDWBDaten.strMeldung)
                         End If
                     End If
                     subMeldung("Wörterbuch Produktion " & row("Bezeichnung") & " geändert")

@@ -28,16 +28,21 @@ Public Class AbgleichTest
 
         File.WriteAllText(Path.Combine(strServer, "v4.pdf"), "neu")
         File.WriteAllText(Path.Combine(strDaten, "v4.pdf"), "alt")
+        File.WriteAllText(Path.Combine(strServer, "p1.pdf"), "neu")
+        File.WriteAllText(Path.Combine(strDaten, "p1.pdf"), "alt")
         For Each strOrdner As String In {strDaten, strServer}
             Einfuegen(strOrdner, "staProduktgruppenstruktur", "IDProduktgruppenStruktur", "S1", "IDProduktgruppe", "PG1")
             Einfuegen(strOrdner, "staProduktVersionen", "IDProduktVersion", "V4", "IDProduktgruppenStruktur", "S1", "Titel", "Datei", "DateiLink", New Uri(Path.Combine(strServer, "v4.pdf")).AbsoluteUri, "DateiDatei", "v4.pdf", "md5FGD", SollaVo.MD5FileHash(Path.Combine(strServer, "v4.pdf")))
+            ' An article without an extension is not hashed; the files of the tables after it still are.
+            Einfuegen(strOrdner, "staProduktVersionenArtikel", "IDProduktArtikel", "VA1", "IDProduktVersion", "V4")
+            Einfuegen(strOrdner, "pubRENBEDORAktuellStrasse", "IDArtikel", "P1", "ArtikelLink", New Uri(Path.Combine(strServer, "p1.pdf")).AbsoluteUri, "ArtikelDatei", "p1.pdf", "md5FGD", SollaVo.MD5FileHash(Path.Combine(strServer, "p1.pdf")))
         Next
         Einfuegen(strDaten, "staProduktVersionen", "IDProduktVersion", "V1", "IDProduktgruppenStruktur", "S1", "Titel", "alt")
         Einfuegen(strDaten, "staProduktVersionen", "IDProduktVersion", "V2", "IDProduktgruppenStruktur", "S1", "Titel", "entfernt")
         Einfuegen(strServer, "staProduktVersionen", "IDProduktVersion", "V1", "IDProduktgruppenStruktur", "S1", "Titel", "neu")
         Einfuegen(strServer, "staProduktVersionen", "IDProduktVersion", "V3", "IDProduktgruppenStruktur", "S1", "Titel", "neu")
         Einfuegen(strDaten, "staLizenzenNews", "IDLizenzenNews", "N1", "Bezeichnung", "bleibt")
-        ServerDaten(strServer, "PG1", strServer, "staProduktgruppenstruktur", "staProduktVersionen")
+        ServerDaten(strServer, "PG1", strServer, "staProduktgruppenstruktur", "staProduktVersionen", "staProduktVersionenArtikel", "pubRENBEDORAktuellStrasse")
 
         ' Content only: the rows, but no file hashes and no downloads.
         Assert.Equal("YES", SollaVo.MakeServerClientAbgleich(dsUp, ServerDatenLesen(strServer, "PG1"), "PG1", Now, Now, True))
@@ -52,6 +57,7 @@ Public Class AbgleichTest
         SollaVo.WriteUpdateServerClient(dsUp, strMeldung, Nothing, Now, Now, "", "", "", "", "", "", False)
 
         Assert.Equal("neu", File.ReadAllText(Path.Combine(strDaten, "v4.pdf")))
+        Assert.Equal("neu", File.ReadAllText(Path.Combine(strDaten, "p1.pdf")))
         Assert.Contains("Datei v4.pdf geladen", strMeldung)
         Assert.Contains("staProduktVersionen V2 gelöscht", strMeldung)
         Assert.Equal({"N1"}, Spalte(strDaten, "SELECT IDLizenzenNews FROM staLizenzenNews"))
@@ -98,6 +104,8 @@ Public Class AbgleichTest
             For Each strWB As String In {"W1", "W2", "W3"}
                 Einfuegen(strDaten, "staAppArtikel", "IDArtikel", "A" & strWB, "IDWoerterbuchProduktion", strWB)
             Next
+            ' A second article with the same dictionary: it is still one production.
+            Einfuegen(strDaten, "staAppArtikel", "IDArtikel", "AW2b", "IDWoerterbuchProduktion", "W2")
             Einfuegen(strServer, "staWoerterbuchProduktion", "IDWoerterbuchProduktion", "W1", "Bezeichnung", "Eins", "CountBegriffe", 1, "CountLink", 1)
             Einfuegen(strServer, "staWoerterbuchProduktionInhalt", "IDWoerterbuchProduktionInhalt", "I1", "IDWoerterbuchProduktion", "W1", "Begriff", "Achse")
             Einfuegen(strServer, "staWoerterbuchProduktionLinks", "IDWoerterbuchProduktionLinks", "K1", "IDWoerterbuchProduktion", "W1", "LinkText", "Achse")
@@ -125,7 +133,7 @@ Public Class AbgleichTest
             Assert.DoesNotContain("Wörterbuch Produktion Eins hinzugefügt", CStr(objArgumente(0)))
             Assert.Equal({"Eins neu", "Drei"}, Spalte(strDaten, "SELECT Bezeichnung FROM staWoerterbuchProduktion ORDER BY IDWoerterbuchProduktion", "FSVWB"))
             Assert.Equal({"I1", "I3"}, Spalte(strDaten, "SELECT IDWoerterbuchProduktionInhalt FROM staWoerterbuchProduktionInhalt ORDER BY 1", "FSVWB"))
-            Assert.Contains("Wörterbuch Produktion Zwei gelöscht", CStr(objArgumente(0)))
+            Assert.Single(Text.RegularExpressions.Regex.Matches(CStr(objArgumente(0)), "Wörterbuch Produktion Zwei gelöscht"))
         End Using
     End Sub
 

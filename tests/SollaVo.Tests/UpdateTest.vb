@@ -63,6 +63,10 @@ Public Class UpdateTest
             Assert.Equal(2, Anzahl(strMeldung, "Es wurden keine Updates gefunden"))
             Assert.DoesNotContain("Es sind Updates verfügbar", strMeldung)
             Assert.DoesNotContain("Fehler", strMeldung)
+
+            ' A session that finds nothing reports no new data.
+            Dim objErgebnis As Object = GetType(SollaVo.TimerService).Assembly.GetType("SollaVo.modUpdateWebStart").GetMethod("GetWebdatenAbo", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, New Object() {"", SollaVo.GetMachineID(), "PG1", Now, SollaVo.GetLetzterStichtag(Now), "Kunde", "Ort", "", "", "", "", True})
+            Assert.False(CBool(objErgebnis.GetType().GetField("bolNeueDaten").GetValue(objErgebnis)))
         End Using
     End Sub
 
