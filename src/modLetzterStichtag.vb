@@ -7,22 +7,22 @@ Module modLetzterStichtag
     ''' </summary>
     Public Function GetLetzterStichtag(ByVal datStichtag As DateTime) As DateTime
         Dim strYear As String
-        Dim datLetzter311223 As DateTime
-        Dim datLetzter301223 As DateTime
+        Dim datStichtagMaerz As DateTime
+        Dim datStichtagSeptember As DateTime
         Dim datLetzterStichtag As DateTime
 
         ' Invariant format info keeps the year Gregorian whatever the thread culture is.
         strYear = datStichtag.ToString("yyyy", New System.Globalization.DateTimeFormatInfo())
-        datLetzter311223 = DateTime.ParseExact(strYear & "0301235959", "yyyyMMddHHmmss", New System.Globalization.DateTimeFormatInfo())
-        datLetzter301223 = DateTime.ParseExact(strYear & "0901235959", "yyyyMMddHHmmss", New System.Globalization.DateTimeFormatInfo())
+        datStichtagMaerz = DateTime.ParseExact(strYear & "0301235959", "yyyyMMddHHmmss", New System.Globalization.DateTimeFormatInfo())
+        datStichtagSeptember = DateTime.ParseExact(strYear & "0901235959", "yyyyMMddHHmmss", New System.Globalization.DateTimeFormatInfo())
 
         ' Comparisons are strict, so a date exactly at a boundary falls to the next branch.
-        If datStichtag < datLetzter311223 Then
-            datLetzterStichtag = DateAdd(DateInterval.Year, -1, datLetzter311223)
-         ElseIf datStichtag < datLetzter301223 Then
-            datLetzterStichtag = DateAdd(DateInterval.Year, -1, datLetzter301223)
+        If datStichtag < datStichtagMaerz Then
+            datLetzterStichtag = DateAdd(DateInterval.Year, -1, datStichtagMaerz)
+         ElseIf datStichtag < datStichtagSeptember Then
+            datLetzterStichtag = DateAdd(DateInterval.Year, -1, datStichtagSeptember)
         Else
-            datLetzterStichtag = datLetzter311223
+            datLetzterStichtag = datStichtagMaerz
         End If
 
         GetLetzterStichtag = datLetzterStichtag
