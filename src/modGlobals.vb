@@ -87,10 +87,7 @@ Module modGlobals
     Public strSYSProxyUser As String
     Public strSYSProxyPassword As String
     Public strSYSProxyDomain As String
-    ''' <summary>
-    ''' Holds an Int16, not a string, and defaults to 0.
-    ''' </summary>
-    Public strSYSProxyAuthType As Int16 = 0
+    Public intSYSProxyAuthType As Int16 = 0
 
 
     'DB-Versionen

@@ -32,14 +32,15 @@ Module modRegistry
     End Function
 
     ''' <summary>
-    ''' Fills the strSYSProxy* globals. ProxyAuthType 0 sends no credentials.
+    ''' Fills the strSYSProxy* globals and intSYSProxyAuthType. ProxyAuthType 0 sends no
+    ''' credentials.
     ''' </summary>
     Public Sub GetProxydaten()
         strSYSProxyServer = RegWertLesen("ProxyServer")
         strSYSProxyUser = RegWertLesen("ProxyUser")
         strSYSProxyPassword = RegWertLesen("ProxyPassword")
         strSYSProxyDomain = RegWertLesen("ProxyDomain")
-        strSYSProxyAuthType = CShort(Val(RegWertLesen("ProxyAuthType")))
+        intSYSProxyAuthType = CShort(Val(RegWertLesen("ProxyAuthType")))
     End Sub
 
     ''' <summary>
@@ -54,7 +55,7 @@ Module modRegistry
         End If
 
         wpProxy = New Net.WebProxy(strSYSProxyServer, True)
-        If strSYSProxyAuthType <> 0 Then
+        If intSYSProxyAuthType <> 0 Then
             wpProxy.Credentials = New Net.NetworkCredential(strSYSProxyUser, strSYSProxyPassword, strSYSProxyDomain)
         End If
         Return wpProxy
