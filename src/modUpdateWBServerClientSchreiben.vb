@@ -106,15 +106,12 @@ Module modUpdateWBServerClientSchreiben
         Dim rowAdd As DataRow
         Dim UDWBDaten As UpdateWebDetail
         Dim comp As String
-        Dim ii1 As Long = 0
 
         rows = dsUpdate.Tables("staWoerterbuchProduktion").Select("upAenderung = True")
-        ii1 = 0
         subMeldung("Wörterbuch Produktion wird überprüft")
         ' Each row takes exactly one branch: upNeu wins over upDelete, and a row with neither flag
         ' is treated as changed.
         For Each row In rows
-            ii1 = 0
             If row("upNeu") = True Then
                 Try
                     ' Reads the whole table to get its columns for NewRow. The loaded rows stay
@@ -196,7 +193,6 @@ Module modUpdateWBServerClientSchreiben
                         adapter.Dispose()
                         Objcmd.Dispose()
                     End Try
-                    ii1 = 0
                     ' The server table must have every local Inhalt column, or the copy throws.
                     For Each rowServer In UDWBDaten.dsServerDaten.Tables("staWoerterbuchProduktionInhalt").Rows
                         rowAdd = WriteMslData1.NewRow
@@ -206,7 +202,6 @@ Module modUpdateWBServerClientSchreiben
                         Next
                         rowAdd.EndEdit()
                         WriteMslData1.Rows.Add(rowAdd)
-                        ii1 = ii1 + 1
                     Next
                     comp = "SELECT IDWoerterbuchProduktionInhalt, IDWoerterbuchProduktion, IDBegriff, Begriff, BegriffRTF, Kurz, KurzRTF, IDProduktVersion, IDWeiterePublikationen, IDOrganisation, Abkuerzung, Definition, DefinitionRTF, Expertenanmerkung, Quellen, Anmerkungen, Langdefinitionen, BildLink, BildDatei, BildExt, BildBezeichnung, Ausgabedatum, Aenderungsdatum, Ausserkraftdatum, Veraltet, nAktiv, BegriffBook, BegriffMitKurz, strInhaltNummer, PubArt, Sortierung, Seite"
                     comp = comp & " FROM staWoerterbuchProduktionInhalt"
@@ -232,7 +227,6 @@ Module modUpdateWBServerClientSchreiben
                         adapter.Dispose()
                         Objcmd.Dispose()
                     End Try
-                    ii1 = 0
                     ' The server table must have every local Links column, or the copy throws.
                     For Each rowServer In UDWBDaten.dsServerDaten.Tables("staWoerterbuchProduktionLinks").Rows
                         rowAdd = WriteMslData1.NewRow
@@ -242,7 +236,6 @@ Module modUpdateWBServerClientSchreiben
                         Next
                         rowAdd.EndEdit()
                         WriteMslData1.Rows.Add(rowAdd)
-                        ii1 = ii1 + 1
                     Next
                     comp = "SELECT IDWoerterbuchProduktionLinks, IDWoerterbuchProduktion, IDBegriffLinks, IDBegriff, IDBegriffZU, BStart, BEnde, LinkText, Word, Veraltet, nAktiv"
                     comp = comp & " FROM staWoerterbuchProduktionLinks"
@@ -273,7 +266,6 @@ Module modUpdateWBServerClientSchreiben
                 Objcmd.Parameters.AddWithValue("@IDWoerterbuchProduktion", row("IDWoerterbuchProduktion").ToString())
                 Objcmd.ExecuteNonQuery()
                 Objcmd.Dispose()
-                ii1 = ii1 + 1
                 subMeldung("Wörterbuch Produktion " & row("Bezeichnung") & " gelöscht")
             Else
 
@@ -345,7 +337,6 @@ Module modUpdateWBServerClientSchreiben
                                 adapter.Dispose()
                                 Objcmd.Dispose()
                             End Try
-                            ii1 = 0
                             For Each rowServer In UDWBDaten.dsServerDaten.Tables("staWoerterbuchProduktionInhalt").Rows
                                 rowAdd = WriteMslData1.NewRow
                                 rowAdd.BeginEdit()
@@ -354,7 +345,6 @@ Module modUpdateWBServerClientSchreiben
                                 Next
                                 rowAdd.EndEdit()
                                 WriteMslData1.Rows.Add(rowAdd)
-                                ii1 = ii1 + 1
                             Next
                             comp = "SELECT IDWoerterbuchProduktionInhalt, IDWoerterbuchProduktion, IDBegriff, Begriff, BegriffRTF, Kurz, KurzRTF, IDProduktVersion, IDWeiterePublikationen, IDOrganisation, Abkuerzung, Definition, DefinitionRTF, Expertenanmerkung, Quellen, Anmerkungen, Langdefinitionen, BildLink, BildDatei, BildExt, BildBezeichnung, Ausgabedatum, Aenderungsdatum, Ausserkraftdatum, Veraltet, nAktiv, BegriffBook, BegriffMitKurz, strInhaltNummer, PubArt, Sortierung, Seite"
                             comp = comp & " FROM staWoerterbuchProduktionInhalt"
@@ -380,7 +370,6 @@ Module modUpdateWBServerClientSchreiben
                                 adapter.Dispose()
                                 Objcmd.Dispose()
                             End Try
-                            ii1 = 0
                             For Each rowServer In UDWBDaten.dsServerDaten.Tables("staWoerterbuchProduktionLinks").Rows
                                 rowAdd = WriteMslData1.NewRow
                                 rowAdd.BeginEdit()
@@ -389,7 +378,6 @@ Module modUpdateWBServerClientSchreiben
                                 Next
                                 rowAdd.EndEdit()
                                 WriteMslData1.Rows.Add(rowAdd)
-                                ii1 = ii1 + 1
                             Next
                             comp = "SELECT IDWoerterbuchProduktionLinks, IDWoerterbuchProduktion, IDBegriffLinks, IDBegriff, IDBegriffZU, BStart, BEnde, LinkText, Word, Veraltet, nAktiv"
                             comp = comp & " FROM staWoerterbuchProduktionLinks"
