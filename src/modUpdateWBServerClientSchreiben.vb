@@ -99,7 +99,7 @@ Module modUpdateWBServerClientSchreiben
         Dim adapter As OleDbDataAdapter
         Dim cb As OleDbCommandBuilder
         Dim col As DataColumn
-        Dim WriteMslData1 As New DataTable
+        Dim dtWriteData As New DataTable
         Dim rows() As DataRow
         Dim row As DataRow
         Dim rowServer As DataRow
@@ -119,26 +119,26 @@ Module modUpdateWBServerClientSchreiben
                     comp = "SELECT IDWoerterbuchProduktion, Bezeichnung, Stichdatum, Aenderungsdatum, CountBegriffe, CountLink, nAktiv"
                     comp = comp & " FROM staWoerterbuchProduktion"
                     Objcmd = New OleDbCommand(comp, myConnData)
-                    WriteMslData1.Dispose()
-                    WriteMslData1 = New DataTable
+                    dtWriteData.Dispose()
+                    dtWriteData = New DataTable
                     adapter = New OleDbDataAdapter(Objcmd)
-                    adapter.Fill(WriteMslData1)
+                    adapter.Fill(dtWriteData)
 
                 Catch ex As Exception
                 Finally
                     adapter.Dispose()
                     Objcmd.Dispose()
                 End Try
-                rowAdd = WriteMslData1.NewRow
+                rowAdd = dtWriteData.NewRow
                 rowAdd.BeginEdit()
-                For Each col In WriteMslData1.Columns
+                For Each col In dtWriteData.Columns
                     ' Copies by column name, so the dataset row must have every column of the
                     ' local table. A missing column throws and ends the run for all remaining
                     ' productions.
                     rowAdd(col.ColumnName) = row(col.ColumnName)
                 Next
                 rowAdd.EndEdit()
-                WriteMslData1.Rows.Add(rowAdd)
+                dtWriteData.Rows.Add(rowAdd)
                 comp = "SELECT IDWoerterbuchProduktion, Bezeichnung, Stichdatum, Aenderungsdatum, CountBegriffe, CountLink, nAktiv"
                 comp = comp & " FROM staWoerterbuchProduktion"
                 adapter = New OleDbDataAdapter(comp, myConnData)
@@ -148,8 +148,8 @@ Module modUpdateWBServerClientSchreiben
                 cb = New OleDbCommandBuilder(adapter)
                 adapter.InsertCommand = cb.GetInsertCommand
                 adapter.UpdateCommand = cb.GetUpdateCommand
-                adapter.Update(WriteMslData1)
-                WriteMslData1.AcceptChanges()
+                adapter.Update(dtWriteData)
+                dtWriteData.AcceptChanges()
 
                 cb.Dispose()
                 adapter.Dispose()
@@ -184,10 +184,10 @@ Module modUpdateWBServerClientSchreiben
                         ' added from the server.
                         comp = comp & " WHERE IDWoerterbuchProduktion =''"
                         Objcmd = New OleDbCommand(comp, myConnData)
-                        WriteMslData1.Dispose()
-                        WriteMslData1 = New DataTable
+                        dtWriteData.Dispose()
+                        dtWriteData = New DataTable
                         adapter = New OleDbDataAdapter(Objcmd)
-                        adapter.Fill(WriteMslData1)
+                        adapter.Fill(dtWriteData)
                     Catch ex As Exception
                     Finally
                         adapter.Dispose()
@@ -195,13 +195,13 @@ Module modUpdateWBServerClientSchreiben
                     End Try
                     ' The server table must have every local Inhalt column, or the copy throws.
                     For Each rowServer In UDWBDaten.dsServerDaten.Tables("staWoerterbuchProduktionInhalt").Rows
-                        rowAdd = WriteMslData1.NewRow
+                        rowAdd = dtWriteData.NewRow
                         rowAdd.BeginEdit()
-                        For Each col In WriteMslData1.Columns
+                        For Each col In dtWriteData.Columns
                             rowAdd(col.ColumnName) = rowServer(col.ColumnName)
                         Next
                         rowAdd.EndEdit()
-                        WriteMslData1.Rows.Add(rowAdd)
+                        dtWriteData.Rows.Add(rowAdd)
                     Next
                     comp = "SELECT IDWoerterbuchProduktionInhalt, IDWoerterbuchProduktion, IDBegriff, Begriff, BegriffRTF, Kurz, KurzRTF, IDProduktVersion, IDWeiterePublikationen, IDOrganisation, Abkuerzung, Definition, DefinitionRTF, Expertenanmerkung, Quellen, Anmerkungen, Langdefinitionen, BildLink, BildDatei, BildExt, BildBezeichnung, Ausgabedatum, Aenderungsdatum, Ausserkraftdatum, Veraltet, nAktiv, BegriffBook, BegriffMitKurz, strInhaltNummer, PubArt, Sortierung, Seite"
                     comp = comp & " FROM staWoerterbuchProduktionInhalt"
@@ -209,7 +209,7 @@ Module modUpdateWBServerClientSchreiben
                     cb = New OleDbCommandBuilder(adapter)
                     adapter.InsertCommand = cb.GetInsertCommand
                     adapter.UpdateCommand = cb.GetUpdateCommand
-                    adapter.Update(WriteMslData1)
+                    adapter.Update(dtWriteData)
                     cb.Dispose()
                     adapter.Dispose()
 
@@ -218,10 +218,10 @@ Module modUpdateWBServerClientSchreiben
                         comp = comp & " FROM staWoerterbuchProduktionLinks"
                         comp = comp & " WHERE IDWoerterbuchProduktion =''"
                         Objcmd = New OleDbCommand(comp, myConnData)
-                        WriteMslData1.Dispose()
-                        WriteMslData1 = New DataTable
+                        dtWriteData.Dispose()
+                        dtWriteData = New DataTable
                         adapter = New OleDbDataAdapter(Objcmd)
-                        adapter.Fill(WriteMslData1)
+                        adapter.Fill(dtWriteData)
                     Catch ex As Exception
                     Finally
                         adapter.Dispose()
@@ -229,13 +229,13 @@ Module modUpdateWBServerClientSchreiben
                     End Try
                     ' The server table must have every local Links column, or the copy throws.
                     For Each rowServer In UDWBDaten.dsServerDaten.Tables("staWoerterbuchProduktionLinks").Rows
-                        rowAdd = WriteMslData1.NewRow
+                        rowAdd = dtWriteData.NewRow
                         rowAdd.BeginEdit()
-                        For Each col In WriteMslData1.Columns
+                        For Each col In dtWriteData.Columns
                             rowAdd(col.ColumnName) = rowServer(col.ColumnName)
                         Next
                         rowAdd.EndEdit()
-                        WriteMslData1.Rows.Add(rowAdd)
+                        dtWriteData.Rows.Add(rowAdd)
                     Next
                     comp = "SELECT IDWoerterbuchProduktionLinks, IDWoerterbuchProduktion, IDBegriffLinks, IDBegriff, IDBegriffZU, BStart, BEnde, LinkText, Word, Veraltet, nAktiv"
                     comp = comp & " FROM staWoerterbuchProduktionLinks"
@@ -243,7 +243,7 @@ Module modUpdateWBServerClientSchreiben
                     cb = New OleDbCommandBuilder(adapter)
                     adapter.InsertCommand = cb.GetInsertCommand
                     adapter.UpdateCommand = cb.GetUpdateCommand
-                    adapter.Update(WriteMslData1)
+                    adapter.Update(dtWriteData)
                     cb.Dispose()
                     adapter.Dispose()
                 End If
@@ -275,10 +275,10 @@ Module modUpdateWBServerClientSchreiben
                     comp &= " WHERE IDWoerterbuchProduktion = ?"
                     Objcmd = New OleDbCommand(comp, myConnData)
                     Objcmd.Parameters.AddWithValue("@IDWoerterbuchProduktion", row("IDWoerterbuchProduktion").ToString())
-                    WriteMslData1.Dispose()
-                    WriteMslData1 = New DataTable
+                    dtWriteData.Dispose()
+                    dtWriteData = New DataTable
                     adapter = New OleDbDataAdapter(Objcmd)
-                    adapter.Fill(WriteMslData1)
+                    adapter.Fill(dtWriteData)
                 Catch ex As Exception
                 Finally
                     adapter.Dispose()
@@ -286,12 +286,12 @@ Module modUpdateWBServerClientSchreiben
                 End Try
                 ' When the production is not in the local table, nothing is written and no log
                 ' entry is made. Such a row is only added when upNeu is set.
-                If WriteMslData1.Rows.Count > 0 Then
+                If dtWriteData.Rows.Count > 0 Then
                     ' Overwriting the loaded row marks it Modified, so Update sends an UPDATE
                     ' instead of an INSERT.
-                    rowAdd = WriteMslData1.Rows(0)
+                    rowAdd = dtWriteData.Rows(0)
                     rowAdd.BeginEdit()
-                    For Each col In WriteMslData1.Columns
+                    For Each col In dtWriteData.Columns
                         rowAdd(col.ColumnName) = row(col.ColumnName)
                     Next
                     rowAdd.EndEdit()
@@ -301,8 +301,8 @@ Module modUpdateWBServerClientSchreiben
                     cb = New OleDbCommandBuilder(adapter)
                     adapter.InsertCommand = cb.GetInsertCommand
                     adapter.UpdateCommand = cb.GetUpdateCommand
-                    adapter.Update(WriteMslData1)
-                    WriteMslData1.AcceptChanges()
+                    adapter.Update(dtWriteData)
+                    dtWriteData.AcceptChanges()
                     cb.Dispose()
                     adapter.Dispose()
                     ' For a changed production, terms and links are reloaded only when upDownload
@@ -328,23 +328,23 @@ Module modUpdateWBServerClientSchreiben
                                 comp = comp & " FROM staWoerterbuchProduktionInhalt"
                                 comp = comp & " WHERE IDWoerterbuchProduktion =''"
                                 Objcmd = New OleDbCommand(comp, myConnData)
-                                WriteMslData1.Dispose()
-                                WriteMslData1 = New DataTable
+                                dtWriteData.Dispose()
+                                dtWriteData = New DataTable
                                 adapter = New OleDbDataAdapter(Objcmd)
-                                adapter.Fill(WriteMslData1)
+                                adapter.Fill(dtWriteData)
                             Catch ex As Exception
                             Finally
                                 adapter.Dispose()
                                 Objcmd.Dispose()
                             End Try
                             For Each rowServer In UDWBDaten.dsServerDaten.Tables("staWoerterbuchProduktionInhalt").Rows
-                                rowAdd = WriteMslData1.NewRow
+                                rowAdd = dtWriteData.NewRow
                                 rowAdd.BeginEdit()
-                                For Each col In WriteMslData1.Columns
+                                For Each col In dtWriteData.Columns
                                     rowAdd(col.ColumnName) = rowServer(col.ColumnName)
                                 Next
                                 rowAdd.EndEdit()
-                                WriteMslData1.Rows.Add(rowAdd)
+                                dtWriteData.Rows.Add(rowAdd)
                             Next
                             comp = "SELECT IDWoerterbuchProduktionInhalt, IDWoerterbuchProduktion, IDBegriff, Begriff, BegriffRTF, Kurz, KurzRTF, IDProduktVersion, IDWeiterePublikationen, IDOrganisation, Abkuerzung, Definition, DefinitionRTF, Expertenanmerkung, Quellen, Anmerkungen, Langdefinitionen, BildLink, BildDatei, BildExt, BildBezeichnung, Ausgabedatum, Aenderungsdatum, Ausserkraftdatum, Veraltet, nAktiv, BegriffBook, BegriffMitKurz, strInhaltNummer, PubArt, Sortierung, Seite"
                             comp = comp & " FROM staWoerterbuchProduktionInhalt"
@@ -352,7 +352,7 @@ Module modUpdateWBServerClientSchreiben
                             cb = New OleDbCommandBuilder(adapter)
                             adapter.InsertCommand = cb.GetInsertCommand
                             adapter.UpdateCommand = cb.GetUpdateCommand
-                            adapter.Update(WriteMslData1)
+                            adapter.Update(dtWriteData)
                             cb.Dispose()
                             adapter.Dispose()
 
@@ -361,23 +361,23 @@ Module modUpdateWBServerClientSchreiben
                                 comp = comp & " FROM staWoerterbuchProduktionLinks"
                                 comp = comp & " WHERE IDWoerterbuchProduktion =''"
                                 Objcmd = New OleDbCommand(comp, myConnData)
-                                WriteMslData1.Dispose()
-                                WriteMslData1 = New DataTable
+                                dtWriteData.Dispose()
+                                dtWriteData = New DataTable
                                 adapter = New OleDbDataAdapter(Objcmd)
-                                adapter.Fill(WriteMslData1)
+                                adapter.Fill(dtWriteData)
                             Catch ex As Exception
                             Finally
                                 adapter.Dispose()
                                 Objcmd.Dispose()
                             End Try
                             For Each rowServer In UDWBDaten.dsServerDaten.Tables("staWoerterbuchProduktionLinks").Rows
-                                rowAdd = WriteMslData1.NewRow
+                                rowAdd = dtWriteData.NewRow
                                 rowAdd.BeginEdit()
-                                For Each col In WriteMslData1.Columns
+                                For Each col In dtWriteData.Columns
                                     rowAdd(col.ColumnName) = rowServer(col.ColumnName)
                                 Next
                                 rowAdd.EndEdit()
-                                WriteMslData1.Rows.Add(rowAdd)
+                                dtWriteData.Rows.Add(rowAdd)
                             Next
                             comp = "SELECT IDWoerterbuchProduktionLinks, IDWoerterbuchProduktion, IDBegriffLinks, IDBegriff, IDBegriffZU, BStart, BEnde, LinkText, Word, Veraltet, nAktiv"
                             comp = comp & " FROM staWoerterbuchProduktionLinks"
@@ -385,7 +385,7 @@ Module modUpdateWBServerClientSchreiben
                             cb = New OleDbCommandBuilder(adapter)
                             adapter.InsertCommand = cb.GetInsertCommand
                             adapter.UpdateCommand = cb.GetUpdateCommand
-                            adapter.Update(WriteMslData1)
+                            adapter.Update(dtWriteData)
                             cb.Dispose()
                             adapter.Dispose()
                         Else
