@@ -105,7 +105,7 @@ Module modUpdateWBServerClientSchreiben
         Dim rowServer As DataRow
         Dim rowAdd As DataRow
         Dim UDWBDaten As UpdateWebDetail
-        Dim comp As String
+        Dim strSQL As String
 
         rows = dsUpdate.Tables("staWoerterbuchProduktion").Select("upAenderung = True")
         subMeldung("Wörterbuch Produktion wird überprüft")
@@ -116,9 +116,9 @@ Module modUpdateWBServerClientSchreiben
                 Try
                     ' Reads the whole table to get its columns for NewRow. The loaded rows stay
                     ' Unchanged, so Update inserts only rowAdd.
-                    comp = "SELECT IDWoerterbuchProduktion, Bezeichnung, Stichdatum, Aenderungsdatum, CountBegriffe, CountLink, nAktiv"
-                    comp = comp & " FROM staWoerterbuchProduktion"
-                    Objcmd = New OleDbCommand(comp, myConnData)
+                    strSQL = "SELECT IDWoerterbuchProduktion, Bezeichnung, Stichdatum, Aenderungsdatum, CountBegriffe, CountLink, nAktiv"
+                    strSQL = strSQL & " FROM staWoerterbuchProduktion"
+                    Objcmd = New OleDbCommand(strSQL, myConnData)
                     dtWriteData.Dispose()
                     dtWriteData = New DataTable
                     adapter = New OleDbDataAdapter(Objcmd)
@@ -139,9 +139,9 @@ Module modUpdateWBServerClientSchreiben
                 Next
                 rowAdd.EndEdit()
                 dtWriteData.Rows.Add(rowAdd)
-                comp = "SELECT IDWoerterbuchProduktion, Bezeichnung, Stichdatum, Aenderungsdatum, CountBegriffe, CountLink, nAktiv"
-                comp = comp & " FROM staWoerterbuchProduktion"
-                adapter = New OleDbDataAdapter(comp, myConnData)
+                strSQL = "SELECT IDWoerterbuchProduktion, Bezeichnung, Stichdatum, Aenderungsdatum, CountBegriffe, CountLink, nAktiv"
+                strSQL = strSQL & " FROM staWoerterbuchProduktion"
+                adapter = New OleDbDataAdapter(strSQL, myConnData)
                 ' The command builder derives INSERT and UPDATE from this SELECT. GetUpdateCommand
                 ' needs the key column in the select list, and the column set must match the table
                 ' being saved.
@@ -163,27 +163,27 @@ Module modUpdateWBServerClientSchreiben
                 Else
                     ' Old terms and links are deleted first so the server rows below replace them
                     ' instead of adding duplicates. Keep these deletes ahead of the inserts.
-                    comp = "DELETE FROM staWoerterbuchProduktionInhalt WHERE IDWoerterbuchProduktion = ?"
-                    Objcmd = New OleDbCommand(comp, myConnData)
+                    strSQL = "DELETE FROM staWoerterbuchProduktionInhalt WHERE IDWoerterbuchProduktion = ?"
+                    Objcmd = New OleDbCommand(strSQL, myConnData)
                     ' OLE DB binds ? placeholders by position, not by the name given here, so
                     ' parameters must be added in placeholder order.
                     Objcmd.Parameters.AddWithValue("@IDWoerterbuchProduktion", row("IDWoerterbuchProduktion").ToString())
                     Objcmd.ExecuteNonQuery()
                     Objcmd.Dispose()
-                    comp = "DELETE FROM staWoerterbuchProduktionLinks WHERE IDWoerterbuchProduktion = ?"
-                    Objcmd = New OleDbCommand(comp, myConnData)
+                    strSQL = "DELETE FROM staWoerterbuchProduktionLinks WHERE IDWoerterbuchProduktion = ?"
+                    Objcmd = New OleDbCommand(strSQL, myConnData)
                     Objcmd.Parameters.AddWithValue("@IDWoerterbuchProduktion", row("IDWoerterbuchProduktion").ToString())
                     Objcmd.ExecuteNonQuery()
                     Objcmd.Dispose()
 
                     Try
-                        comp = "SELECT IDWoerterbuchProduktionInhalt, IDWoerterbuchProduktion, IDBegriff, Begriff, BegriffRTF, Kurz, KurzRTF, IDProduktVersion, IDWeiterePublikationen, IDOrganisation, Abkuerzung, Definition, DefinitionRTF, Expertenanmerkung, Quellen, Anmerkungen, Langdefinitionen, BildLink, BildDatei, BildExt, BildBezeichnung, Ausgabedatum, Aenderungsdatum, Ausserkraftdatum, Veraltet, nAktiv, BegriffBook, BegriffMitKurz, strInhaltNummer, PubArt, Sortierung, Seite"
-                        comp = comp & " FROM staWoerterbuchProduktionInhalt"
+                        strSQL = "SELECT IDWoerterbuchProduktionInhalt, IDWoerterbuchProduktion, IDBegriff, Begriff, BegriffRTF, Kurz, KurzRTF, IDProduktVersion, IDWeiterePublikationen, IDOrganisation, Abkuerzung, Definition, DefinitionRTF, Expertenanmerkung, Quellen, Anmerkungen, Langdefinitionen, BildLink, BildDatei, BildExt, BildBezeichnung, Ausgabedatum, Aenderungsdatum, Ausserkraftdatum, Veraltet, nAktiv, BegriffBook, BegriffMitKurz, strInhaltNummer, PubArt, Sortierung, Seite"
+                        strSQL = strSQL & " FROM staWoerterbuchProduktionInhalt"
                         ' This Fill only gives the table the Inhalt column layout. Any rows it
                         ' returns come back Unchanged, so the Update below inserts only the rows
                         ' added from the server.
-                        comp = comp & " WHERE IDWoerterbuchProduktion =''"
-                        Objcmd = New OleDbCommand(comp, myConnData)
+                        strSQL = strSQL & " WHERE IDWoerterbuchProduktion =''"
+                        Objcmd = New OleDbCommand(strSQL, myConnData)
                         dtWriteData.Dispose()
                         dtWriteData = New DataTable
                         adapter = New OleDbDataAdapter(Objcmd)
@@ -203,9 +203,9 @@ Module modUpdateWBServerClientSchreiben
                         rowAdd.EndEdit()
                         dtWriteData.Rows.Add(rowAdd)
                     Next
-                    comp = "SELECT IDWoerterbuchProduktionInhalt, IDWoerterbuchProduktion, IDBegriff, Begriff, BegriffRTF, Kurz, KurzRTF, IDProduktVersion, IDWeiterePublikationen, IDOrganisation, Abkuerzung, Definition, DefinitionRTF, Expertenanmerkung, Quellen, Anmerkungen, Langdefinitionen, BildLink, BildDatei, BildExt, BildBezeichnung, Ausgabedatum, Aenderungsdatum, Ausserkraftdatum, Veraltet, nAktiv, BegriffBook, BegriffMitKurz, strInhaltNummer, PubArt, Sortierung, Seite"
-                    comp = comp & " FROM staWoerterbuchProduktionInhalt"
-                    adapter = New OleDbDataAdapter(comp, myConnData)
+                    strSQL = "SELECT IDWoerterbuchProduktionInhalt, IDWoerterbuchProduktion, IDBegriff, Begriff, BegriffRTF, Kurz, KurzRTF, IDProduktVersion, IDWeiterePublikationen, IDOrganisation, Abkuerzung, Definition, DefinitionRTF, Expertenanmerkung, Quellen, Anmerkungen, Langdefinitionen, BildLink, BildDatei, BildExt, BildBezeichnung, Ausgabedatum, Aenderungsdatum, Ausserkraftdatum, Veraltet, nAktiv, BegriffBook, BegriffMitKurz, strInhaltNummer, PubArt, Sortierung, Seite"
+                    strSQL = strSQL & " FROM staWoerterbuchProduktionInhalt"
+                    adapter = New OleDbDataAdapter(strSQL, myConnData)
                     cb = New OleDbCommandBuilder(adapter)
                     adapter.InsertCommand = cb.GetInsertCommand
                     adapter.UpdateCommand = cb.GetUpdateCommand
@@ -214,10 +214,10 @@ Module modUpdateWBServerClientSchreiben
                     adapter.Dispose()
 
                     Try
-                        comp = "SELECT IDWoerterbuchProduktionLinks, IDWoerterbuchProduktion, IDBegriffLinks, IDBegriff, IDBegriffZU, BStart, BEnde, LinkText, Word, Veraltet, nAktiv"
-                        comp = comp & " FROM staWoerterbuchProduktionLinks"
-                        comp = comp & " WHERE IDWoerterbuchProduktion =''"
-                        Objcmd = New OleDbCommand(comp, myConnData)
+                        strSQL = "SELECT IDWoerterbuchProduktionLinks, IDWoerterbuchProduktion, IDBegriffLinks, IDBegriff, IDBegriffZU, BStart, BEnde, LinkText, Word, Veraltet, nAktiv"
+                        strSQL = strSQL & " FROM staWoerterbuchProduktionLinks"
+                        strSQL = strSQL & " WHERE IDWoerterbuchProduktion =''"
+                        Objcmd = New OleDbCommand(strSQL, myConnData)
                         dtWriteData.Dispose()
                         dtWriteData = New DataTable
                         adapter = New OleDbDataAdapter(Objcmd)
@@ -237,9 +237,9 @@ Module modUpdateWBServerClientSchreiben
                         rowAdd.EndEdit()
                         dtWriteData.Rows.Add(rowAdd)
                     Next
-                    comp = "SELECT IDWoerterbuchProduktionLinks, IDWoerterbuchProduktion, IDBegriffLinks, IDBegriff, IDBegriffZU, BStart, BEnde, LinkText, Word, Veraltet, nAktiv"
-                    comp = comp & " FROM staWoerterbuchProduktionLinks"
-                    adapter = New OleDbDataAdapter(comp, myConnData)
+                    strSQL = "SELECT IDWoerterbuchProduktionLinks, IDWoerterbuchProduktion, IDBegriffLinks, IDBegriff, IDBegriffZU, BStart, BEnde, LinkText, Word, Veraltet, nAktiv"
+                    strSQL = strSQL & " FROM staWoerterbuchProduktionLinks"
+                    adapter = New OleDbDataAdapter(strSQL, myConnData)
                     cb = New OleDbCommandBuilder(adapter)
                     adapter.InsertCommand = cb.GetInsertCommand
                     adapter.UpdateCommand = cb.GetUpdateCommand
@@ -251,18 +251,18 @@ Module modUpdateWBServerClientSchreiben
             ElseIf row("upDelete") = True Then
                 ' The three DELETEs run separately with no enclosing transaction. An error after
                 ' the first leaves the production removed but its terms or links in place.
-                comp = "DELETE FROM staWoerterbuchProduktion WHERE IDWoerterbuchProduktion = ?"
-                Objcmd = New OleDbCommand(comp, myConnData)
+                strSQL = "DELETE FROM staWoerterbuchProduktion WHERE IDWoerterbuchProduktion = ?"
+                Objcmd = New OleDbCommand(strSQL, myConnData)
                 Objcmd.Parameters.AddWithValue("@IDWoerterbuchProduktion", row("IDWoerterbuchProduktion").ToString())
                 Objcmd.ExecuteNonQuery()
                 Objcmd.Dispose()
-                comp = "DELETE FROM staWoerterbuchProduktionInhalt WHERE IDWoerterbuchProduktion = ?"
-                Objcmd = New OleDbCommand(comp, myConnData)
+                strSQL = "DELETE FROM staWoerterbuchProduktionInhalt WHERE IDWoerterbuchProduktion = ?"
+                Objcmd = New OleDbCommand(strSQL, myConnData)
                 Objcmd.Parameters.AddWithValue("@IDWoerterbuchProduktion", row("IDWoerterbuchProduktion").ToString())
                 Objcmd.ExecuteNonQuery()
                 Objcmd.Dispose()
-                comp = "DELETE FROM staWoerterbuchProduktionLinks WHERE IDWoerterbuchProduktion = ?"
-                Objcmd = New OleDbCommand(comp, myConnData)
+                strSQL = "DELETE FROM staWoerterbuchProduktionLinks WHERE IDWoerterbuchProduktion = ?"
+                Objcmd = New OleDbCommand(strSQL, myConnData)
                 Objcmd.Parameters.AddWithValue("@IDWoerterbuchProduktion", row("IDWoerterbuchProduktion").ToString())
                 Objcmd.ExecuteNonQuery()
                 Objcmd.Dispose()
@@ -270,10 +270,10 @@ Module modUpdateWBServerClientSchreiben
             Else
 
                 Try
-                    comp = "SELECT IDWoerterbuchProduktion, Bezeichnung, Stichdatum, Aenderungsdatum, CountBegriffe, CountLink, nAktiv"
-                    comp = comp & " FROM staWoerterbuchProduktion"
-                    comp &= " WHERE IDWoerterbuchProduktion = ?"
-                    Objcmd = New OleDbCommand(comp, myConnData)
+                    strSQL = "SELECT IDWoerterbuchProduktion, Bezeichnung, Stichdatum, Aenderungsdatum, CountBegriffe, CountLink, nAktiv"
+                    strSQL = strSQL & " FROM staWoerterbuchProduktion"
+                    strSQL &= " WHERE IDWoerterbuchProduktion = ?"
+                    Objcmd = New OleDbCommand(strSQL, myConnData)
                     Objcmd.Parameters.AddWithValue("@IDWoerterbuchProduktion", row("IDWoerterbuchProduktion").ToString())
                     dtWriteData.Dispose()
                     dtWriteData = New DataTable
@@ -295,9 +295,9 @@ Module modUpdateWBServerClientSchreiben
                         rowAdd(col.ColumnName) = row(col.ColumnName)
                     Next
                     rowAdd.EndEdit()
-                    comp = "SELECT IDWoerterbuchProduktion, Bezeichnung, Stichdatum, Aenderungsdatum, CountBegriffe, CountLink, nAktiv"
-                    comp = comp & " FROM staWoerterbuchProduktion"
-                    adapter = New OleDbDataAdapter(comp, myConnData)
+                    strSQL = "SELECT IDWoerterbuchProduktion, Bezeichnung, Stichdatum, Aenderungsdatum, CountBegriffe, CountLink, nAktiv"
+                    strSQL = strSQL & " FROM staWoerterbuchProduktion"
+                    adapter = New OleDbDataAdapter(strSQL, myConnData)
                     cb = New OleDbCommandBuilder(adapter)
                     adapter.InsertCommand = cb.GetInsertCommand
                     adapter.UpdateCommand = cb.GetUpdateCommand
@@ -312,22 +312,22 @@ Module modUpdateWBServerClientSchreiben
                         ' On a non-empty strMeldung the local terms and links are left as they
                         ' were, and the message is logged.
                         If UDWBDaten.strMeldung = "" Then
-                            comp = "DELETE FROM staWoerterbuchProduktionInhalt WHERE IDWoerterbuchProduktion = ?"
-                            Objcmd = New OleDbCommand(comp, myConnData)
+                            strSQL = "DELETE FROM staWoerterbuchProduktionInhalt WHERE IDWoerterbuchProduktion = ?"
+                            Objcmd = New OleDbCommand(strSQL, myConnData)
                             Objcmd.Parameters.AddWithValue("@IDWoerterbuchProduktion", row("IDWoerterbuchProduktion").ToString())
                             Objcmd.ExecuteNonQuery()
                             Objcmd.Dispose()
-                            comp = "DELETE FROM staWoerterbuchProduktionLinks WHERE IDWoerterbuchProduktion = ?"
-                            Objcmd = New OleDbCommand(comp, myConnData)
+                            strSQL = "DELETE FROM staWoerterbuchProduktionLinks WHERE IDWoerterbuchProduktion = ?"
+                            Objcmd = New OleDbCommand(strSQL, myConnData)
                             Objcmd.Parameters.AddWithValue("@IDWoerterbuchProduktion", row("IDWoerterbuchProduktion").ToString())
                             Objcmd.ExecuteNonQuery()
                             Objcmd.Dispose()
 
                             Try
-                                comp = "SELECT IDWoerterbuchProduktionInhalt, IDWoerterbuchProduktion, IDBegriff, Begriff, BegriffRTF, Kurz, KurzRTF, IDProduktVersion, IDWeiterePublikationen, IDOrganisation, Abkuerzung, Definition, DefinitionRTF, Expertenanmerkung, Quellen, Anmerkungen, Langdefinitionen, BildLink, BildDatei, BildExt, BildBezeichnung, Ausgabedatum, Aenderungsdatum, Ausserkraftdatum, Veraltet, nAktiv, BegriffBook, BegriffMitKurz, strInhaltNummer, PubArt, Sortierung, Seite"
-                                comp = comp & " FROM staWoerterbuchProduktionInhalt"
-                                comp = comp & " WHERE IDWoerterbuchProduktion =''"
-                                Objcmd = New OleDbCommand(comp, myConnData)
+                                strSQL = "SELECT IDWoerterbuchProduktionInhalt, IDWoerterbuchProduktion, IDBegriff, Begriff, BegriffRTF, Kurz, KurzRTF, IDProduktVersion, IDWeiterePublikationen, IDOrganisation, Abkuerzung, Definition, DefinitionRTF, Expertenanmerkung, Quellen, Anmerkungen, Langdefinitionen, BildLink, BildDatei, BildExt, BildBezeichnung, Ausgabedatum, Aenderungsdatum, Ausserkraftdatum, Veraltet, nAktiv, BegriffBook, BegriffMitKurz, strInhaltNummer, PubArt, Sortierung, Seite"
+                                strSQL = strSQL & " FROM staWoerterbuchProduktionInhalt"
+                                strSQL = strSQL & " WHERE IDWoerterbuchProduktion =''"
+                                Objcmd = New OleDbCommand(strSQL, myConnData)
                                 dtWriteData.Dispose()
                                 dtWriteData = New DataTable
                                 adapter = New OleDbDataAdapter(Objcmd)
@@ -346,9 +346,9 @@ Module modUpdateWBServerClientSchreiben
                                 rowAdd.EndEdit()
                                 dtWriteData.Rows.Add(rowAdd)
                             Next
-                            comp = "SELECT IDWoerterbuchProduktionInhalt, IDWoerterbuchProduktion, IDBegriff, Begriff, BegriffRTF, Kurz, KurzRTF, IDProduktVersion, IDWeiterePublikationen, IDOrganisation, Abkuerzung, Definition, DefinitionRTF, Expertenanmerkung, Quellen, Anmerkungen, Langdefinitionen, BildLink, BildDatei, BildExt, BildBezeichnung, Ausgabedatum, Aenderungsdatum, Ausserkraftdatum, Veraltet, nAktiv, BegriffBook, BegriffMitKurz, strInhaltNummer, PubArt, Sortierung, Seite"
-                            comp = comp & " FROM staWoerterbuchProduktionInhalt"
-                            adapter = New OleDbDataAdapter(comp, myConnData)
+                            strSQL = "SELECT IDWoerterbuchProduktionInhalt, IDWoerterbuchProduktion, IDBegriff, Begriff, BegriffRTF, Kurz, KurzRTF, IDProduktVersion, IDWeiterePublikationen, IDOrganisation, Abkuerzung, Definition, DefinitionRTF, Expertenanmerkung, Quellen, Anmerkungen, Langdefinitionen, BildLink, BildDatei, BildExt, BildBezeichnung, Ausgabedatum, Aenderungsdatum, Ausserkraftdatum, Veraltet, nAktiv, BegriffBook, BegriffMitKurz, strInhaltNummer, PubArt, Sortierung, Seite"
+                            strSQL = strSQL & " FROM staWoerterbuchProduktionInhalt"
+                            adapter = New OleDbDataAdapter(strSQL, myConnData)
                             cb = New OleDbCommandBuilder(adapter)
                             adapter.InsertCommand = cb.GetInsertCommand
                             adapter.UpdateCommand = cb.GetUpdateCommand
@@ -357,10 +357,10 @@ Module modUpdateWBServerClientSchreiben
                             adapter.Dispose()
 
                             Try
-                                comp = "SELECT IDWoerterbuchProduktionLinks, IDWoerterbuchProduktion, IDBegriffLinks, IDBegriff, IDBegriffZU, BStart, BEnde, LinkText, Word, Veraltet, nAktiv"
-                                comp = comp & " FROM staWoerterbuchProduktionLinks"
-                                comp = comp & " WHERE IDWoerterbuchProduktion =''"
-                                Objcmd = New OleDbCommand(comp, myConnData)
+                                strSQL = "SELECT IDWoerterbuchProduktionLinks, IDWoerterbuchProduktion, IDBegriffLinks, IDBegriff, IDBegriffZU, BStart, BEnde, LinkText, Word, Veraltet, nAktiv"
+                                strSQL = strSQL & " FROM staWoerterbuchProduktionLinks"
+                                strSQL = strSQL & " WHERE IDWoerterbuchProduktion =''"
+                                Objcmd = New OleDbCommand(strSQL, myConnData)
                                 dtWriteData.Dispose()
                                 dtWriteData = New DataTable
                                 adapter = New OleDbDataAdapter(Objcmd)
@@ -379,9 +379,9 @@ Module modUpdateWBServerClientSchreiben
                                 rowAdd.EndEdit()
                                 dtWriteData.Rows.Add(rowAdd)
                             Next
-                            comp = "SELECT IDWoerterbuchProduktionLinks, IDWoerterbuchProduktion, IDBegriffLinks, IDBegriff, IDBegriffZU, BStart, BEnde, LinkText, Word, Veraltet, nAktiv"
-                            comp = comp & " FROM staWoerterbuchProduktionLinks"
-                            adapter = New OleDbDataAdapter(comp, myConnData)
+                            strSQL = "SELECT IDWoerterbuchProduktionLinks, IDWoerterbuchProduktion, IDBegriffLinks, IDBegriff, IDBegriffZU, BStart, BEnde, LinkText, Word, Veraltet, nAktiv"
+                            strSQL = strSQL & " FROM staWoerterbuchProduktionLinks"
+                            adapter = New OleDbDataAdapter(strSQL, myConnData)
                             cb = New OleDbCommandBuilder(adapter)
                             adapter.InsertCommand = cb.GetInsertCommand
                             adapter.UpdateCommand = cb.GetUpdateCommand
