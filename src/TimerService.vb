@@ -55,7 +55,6 @@ Public Class TimerService
     ''' slow run can overlap the next tick.
     ''' </summary>
     Private WithEvents ServiceTimer As New System.Timers.Timer(30000)
-    Dim Counter As Integer
     Dim bolInArbeit As Boolean
     Dim bolWriteable As Boolean
     Dim strStartime As String

@@ -292,18 +292,6 @@ Module modUpdateAppClientAbgleich
         Dim myAdapClient As OleDbDataAdapter
         Dim strSQL As String
 
-        Dim dtVersion As DataTable = New DataTable
-        Dim dtVersionArtikel As DataTable = New DataTable
-        Dim dtVersionArtikelUp As DataTable = New DataTable
-
-        Dim drVersionClient As DataRow
-        Dim drVersionServer As DataRow
-
-        Dim drVersionClient2 As DataRow
-
-        Dim drVersionArtikel As DataRow
-        Dim drVersionArtikel2 As DataRow
-
         strSQL = "SELECT IDArtikel, IDArtikelgruppe, Sortierung, Bezeichnung, BezeichnungGB, ArtikelLink, ArtikelDatei, ArtikelExt, md5FGD, StartSeite, NullSeite, PDFSeiten, Ausgabedatum, AenderungsdatumIntern, Ausserkraftdatum, vorhanden, gechecked, nAktiv"
         strSQL = strSQL & " FROM pubRENBEDORAktuellSchiene"
 

@@ -344,9 +344,6 @@ Module modUpdateGetClientDaten
 
     End Function
     Private Function WriteAktuellSchiene() As String
-        Dim myDT1 As New DataTable
-        Dim myDT2 As New DataTable
-        Dim myDT3 As New DataTable
 
         Dim strSQLAktuellSchiene As String
         Dim objCommand As OleDbCommand

@@ -93,11 +93,8 @@ Module modUpdateGetWBClientDaten
 
         For Each drArtikel As DataRow In dtArtikel.Rows
 
-            Dim dtWoerterbuchProduktion As New DataTable
             ' Rows are filled straight into the shared table, with one query per article.
             GetWoerterbuchProduktion(drArtikel("IDWoerterbuchProduktion"), dsUpdate.Tables("staWoerterbuchProduktion"))
-            dsUpdate.Tables("staWoerterbuchProduktion").Merge(dtWoerterbuchProduktion)
-            dtWoerterbuchProduktion.Dispose()
 
         Next
 

@@ -524,8 +524,6 @@ Module modUpdateWebStart
         Dim strVBSHttpRet As String
         Dim strIDGUID As String = ""
         Dim strFileID As String
-        Dim datStichdatum As DateTime
-        Dim datLetztesStichdatum As DateTime
         Dim struct As CheckAppLizenzDetail
         Dim i As Double
         Dim name As String
