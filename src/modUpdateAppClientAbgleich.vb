@@ -318,8 +318,6 @@ Module modUpdateAppClientAbgleich
     Private Sub MakeLocalMD5()
 
         Dim drProgramm As DataRow
-        Dim lngCount As Long = 0
-        Dim lngMax As Long = 0
 
         Dim strMD5 As String
         Dim strKomplettDatei As String
@@ -328,12 +326,7 @@ Module modUpdateAppClientAbgleich
         ' tables after it, and their remaining rows keep DBNull in md5FGDCheck.
         Try
 
-            lngMax = dsUpdate.Tables("staAppArtikel").Rows.Count
-            lngCount = 0
-
             For Each drProgramm In dsUpdate.Tables("staAppArtikel").Rows
-
-                lngCount = lngCount + 1
 
                 strMD5 = ""
                 strKomplettDatei = ""
@@ -368,12 +361,7 @@ Module modUpdateAppClientAbgleich
             ' md5FGDCheck edits do not appear as modified rows in the DataSet.
             dsUpdate.Tables("staAppArtikel").AcceptChanges()
 
-            lngMax = dsUpdate.Tables("staAppProdukt").Rows.Count
-            lngCount = 0
-
             For Each drProgramm In dsUpdate.Tables("staAppProdukt").Rows
-
-                lngCount = lngCount + 1
 
                 strMD5 = ""
                 strKomplettDatei = ""
@@ -402,12 +390,7 @@ Module modUpdateAppClientAbgleich
 
             dsUpdate.Tables("staAppProdukt").AcceptChanges()
 
-            lngMax = dsUpdate.Tables("staAppProduktArtikel").Rows.Count
-            lngCount = 0
-
             For Each drProgramm In dsUpdate.Tables("staAppProduktArtikel").Rows
-
-                lngCount = lngCount + 1
 
                 strMD5 = ""
                 strKomplettDatei = ""
@@ -435,12 +418,7 @@ Module modUpdateAppClientAbgleich
 
             dsUpdate.Tables("staAppProduktArtikel").AcceptChanges()
 
-            lngMax = dsUpdate.Tables("staAppProduktVersionen").Rows.Count
-            lngCount = 0
-
             For Each drProgramm In dsUpdate.Tables("staAppProduktVersionen").Rows
-
-                lngCount = lngCount + 1
 
                 strMD5 = ""
                 strKomplettDatei = ""
@@ -469,12 +447,7 @@ Module modUpdateAppClientAbgleich
 
             dsUpdate.Tables("staAppProduktVersionen").AcceptChanges()
 
-            lngMax = dsUpdate.Tables("staAppProduktVersionenArtikel").Rows.Count
-            lngCount = 0
-
             For Each drProgramm In dsUpdate.Tables("staAppProduktVersionenArtikel").Rows
-
-                lngCount = lngCount + 1
 
                 strMD5 = ""
                 strKomplettDatei = ""
@@ -505,12 +478,8 @@ Module modUpdateAppClientAbgleich
             ','''''''''''''''''''''''''''''''''''''''''''''''''''
             ', Pubs
             ','''''''''''''''''''''''''''''''''''''''''''''''''''
-            lngMax = dsUpdate.Tables("pubRENBEDORAktuellStrasse").Rows.Count
-            lngCount = 0
 
             For Each drProgramm In dsUpdate.Tables("pubRENBEDORAktuellStrasse").Rows
-
-                lngCount = lngCount + 1
 
                 strMD5 = ""
                 strKomplettDatei = ""
@@ -538,12 +507,7 @@ Module modUpdateAppClientAbgleich
 
             dsUpdate.Tables("pubRENBEDORAktuellStrasse").AcceptChanges()
 
-            lngMax = dsUpdate.Tables("pubRENBEDORAktuellSchiene").Rows.Count
-            lngCount = 0
-
             For Each drProgramm In dsUpdate.Tables("pubRENBEDORAktuellSchiene").Rows
-
-                lngCount = lngCount + 1
 
                 strMD5 = ""
                 strKomplettDatei = ""

@@ -374,8 +374,6 @@ Module modUpdateGetClientDaten
     ''' row gets "" when its file name is empty or the file does not exist.
     ''' </summary>
     Private Sub MakeLocalMD5()
-        Dim lngMax As Long = 0
-        Dim lng As Long = 0
 
         Dim dr As DataRow
 
@@ -386,10 +384,7 @@ Module modUpdateGetClientDaten
         ' An exception in any table ends the whole method. Tables that were already processed keep
         ' their hashes; the rest stay DBNull.
         Try
-            lngMax = dsUpdate.Tables("staProduktVersionen").Rows.Count
-            lng = 0
             For Each dr In dsUpdate.Tables("staProduktVersionen").Rows
-                lng = lng + 1
                 strMD5 = ""
                 strFile = ""
                 ' For versions, the file name comes from DateiDatei. The article tables use
@@ -416,10 +411,7 @@ Module modUpdateGetClientDaten
             ' as pending edits, for example in GetChanges.
             dsUpdate.Tables("staProduktVersionen").AcceptChanges()
 
-            lngMax = dsUpdate.Tables("staProduktVersionenArtikel").Rows.Count
-            lng = 0
             For Each dr In dsUpdate.Tables("staProduktVersionenArtikel").Rows
-                lng = lng + 1
                 strMD5 = ""
                 strFile = ""
                 If Not IsDBNull(dr("ArtikelDatei")) Then
@@ -447,10 +439,7 @@ Module modUpdateGetClientDaten
 
             dsUpdate.Tables("staProduktVersionenArtikel").AcceptChanges()
 
-            lngMax = dsUpdate.Tables("staProduktgruppenArtikelgruppenArtikel").Rows.Count
-            lng = 0
             For Each dr In dsUpdate.Tables("staProduktgruppenArtikelgruppenArtikel").Rows
-                lng = lng + 1
                 strMD5 = ""
                 strFile = ""
                 If Not IsDBNull(dr("ArtikelDatei")) Then
@@ -475,10 +464,7 @@ Module modUpdateGetClientDaten
 
             dsUpdate.Tables("staProduktgruppenArtikelgruppenArtikel").AcceptChanges()
 
-            lngMax = dsUpdate.Tables("pubRENBEDORAktuellStrasse").Rows.Count
-            lng = 0
             For Each dr In dsUpdate.Tables("pubRENBEDORAktuellStrasse").Rows
-                lng = lng + 1
                 strMD5 = ""
                 strFile = ""
                 If Not IsDBNull(dr("ArtikelDatei")) Then
@@ -504,10 +490,7 @@ Module modUpdateGetClientDaten
 
             dsUpdate.Tables("pubRENBEDORAktuellStrasse").AcceptChanges()
 
-            lngMax = dsUpdate.Tables("pubRENBEDORAktuellSchiene").Rows.Count
-            lng = 0
             For Each dr In dsUpdate.Tables("pubRENBEDORAktuellSchiene").Rows
-                lng = lng + 1
                 strMD5 = ""
                 strFile = ""
                 If Not IsDBNull(dr("ArtikelDatei")) Then
