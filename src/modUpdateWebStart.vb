@@ -307,7 +307,7 @@ Module modUpdateWebStart
         Dim strIDGUID As String = ""
         Dim datStichdatum As DateTime
         Dim datLetztesStichdatum As DateTime
-        Dim i As Double
+        Dim dblServerVersion As Double
         Dim name As String
         Dim Ort As String
         Dim Lizenzkey As String
@@ -362,11 +362,11 @@ Module modUpdateWebStart
             End If
 
             ' Auf neue Software prüfen
-            i = aktRENBEDORService.CheckSoftware(1)
+            dblServerVersion = aktRENBEDORService.CheckSoftware(1)
             ' A value of zero or less is taken as no version information and the update continues.
             ' Only a server version above dblSoftwareVersion stops it.
-            If i > 0 Then
-                If i > dblSoftwareVersion Then
+            If dblServerVersion > 0 Then
+                If dblServerVersion > dblSoftwareVersion Then
                     strMeldung = Now & " Es wird eine neue Softwareversion benötigt!" & vbNewLine & strMeldung
                     aktRENBEDORService.UpdateEnde(strIDGUID, _
                                             strClientInfoEncrypt("NEIN"), _
@@ -525,7 +525,7 @@ Module modUpdateWebStart
         Dim strIDGUID As String = ""
         Dim strFileID As String
         Dim struct As CheckAppLizenzDetail
-        Dim i As Double
+        Dim dblServerVersion As Double
         Dim name As String
         Dim Ort As String
         Dim Lizenzkey As String
@@ -572,9 +572,9 @@ Module modUpdateWebStart
             dsClientInfoDaten.Dispose()
 
             ' Auf neue Software prüfen
-            i = aktRENBEDORService.CheckSoftware(1)
-            If i > 0 Then
-                If i > dblSoftwareVersion Then
+            dblServerVersion = aktRENBEDORService.CheckSoftware(1)
+            If dblServerVersion > 0 Then
+                If dblServerVersion > dblSoftwareVersion Then
                     strMeldung = Now & " Es wird eine neue Softwareversion benötigt!" & vbNewLine & strMeldung
                     aktRENBEDORService.UpdateEnde(strIDGUID, _
                                             strClientInfoEncrypt("NEIN"), _
