@@ -303,7 +303,7 @@ Module modUpdateWebStart
         Dim aktRENBEDORService As RENBEDORService
         Dim aktUpdateDetail As UpdateWebDetail
         Dim structLizenzkeyZusatz As LizenzWebDetail
-        Dim strVBSHttpRet As String
+        Dim strAbgleichErgebnis As String
         Dim strIDGUID As String = ""
         Dim datStichdatum As DateTime
         Dim datLetztesStichdatum As DateTime
@@ -446,11 +446,11 @@ Module modUpdateWebStart
 
                 ' Internetupdates abgleichen
                 strMeldung = Now & " Lokaler Datenabgleich wurde gestartet" & vbNewLine & strMeldung
-                strVBSHttpRet = MakeServerClientAbgleich(dsSynchDaten, dsServerDaten, IDProduktgruppe, datStichdatum, datLetztesStichdatum, bolNurInhalt)
+                strAbgleichErgebnis = MakeServerClientAbgleich(dsSynchDaten, dsServerDaten, IDProduktgruppe, datStichdatum, datLetztesStichdatum, bolNurInhalt)
 
                 ' Only the exact text "YES" leads to writing; any other return is handled as no
                 ' updates.
-                If strVBSHttpRet = "YES" Then
+                If strAbgleichErgebnis = "YES" Then
                     strMeldung = Now & " Es sind Updates verfügbar" & vbNewLine & strMeldung
                     ' Internet Updates lokal schreiben
                     strMeldung = Now & " Updates werden geschrieben" & vbNewLine & strMeldung
@@ -521,7 +521,7 @@ Module modUpdateWebStart
         Dim dsClientInfoDaten As DataSet
         Dim aktRENBEDORService As RENBEDORService
         Dim aktUpdateDetail As UpdateWebDetail
-        Dim strVBSHttpRet As String
+        Dim strAbgleichErgebnis As String
         Dim strIDGUID As String = ""
         Dim strFileID As String
         Dim struct As CheckAppLizenzDetail
@@ -614,9 +614,9 @@ Module modUpdateWebStart
                     strMeldung = Now & " Lokaler Datenabgleich wurde gestartet" & vbNewLine & strMeldung
                     dsSynchDaten = New DataSet
 
-                    strVBSHttpRet = MakeAppServerClientAbgleich(dsSynchDaten, dsServerDaten)
+                    strAbgleichErgebnis = MakeAppServerClientAbgleich(dsSynchDaten, dsServerDaten)
 
-                    If strVBSHttpRet = "YES" Then
+                    If strAbgleichErgebnis = "YES" Then
                         ' This branch reports "JA" even before the dictionary step runs. The
                         ' dictionary result then has no effect on the reported outcome.
                         strMeldung = Now & " Es sind Updates verfügbar" & vbNewLine & strMeldung
@@ -698,7 +698,7 @@ Module modUpdateWebStart
                                    ByVal strLocalFreischaltkey As String) As Aktivierung
         Dim intAktivierung As Aktivierung
         Dim dsServerDaten As DataSet
-        Dim strVBSHttpRet As String
+        Dim strAbgleichErgebnis As String
         Dim name As String
         Dim Ort As String
         Dim Lizenzkey As String
@@ -732,9 +732,9 @@ Module modUpdateWebStart
                 strMeldung = Now & " Wörterbuch Lokaler Datenabgleich wurde gestartet" & vbNewLine & strMeldung
                 Dim dsSynchDaten As DataSet
                 dsSynchDaten = New DataSet
-                strVBSHttpRet = MakeWBServerClientAbgleich(dsSynchDaten, dsServerDaten)
+                strAbgleichErgebnis = MakeWBServerClientAbgleich(dsSynchDaten, dsServerDaten)
 
-                If strVBSHttpRet = "YES" Then
+                If strAbgleichErgebnis = "YES" Then
                     strMeldung = Now & " Es sind Wörterbuch Updates verfügbar" & vbNewLine & strMeldung
                     ' Updates lokal schreiben
                     strMeldung = Now & " Wörterbuch Updates werden geschrieben" & vbNewLine & strMeldung
